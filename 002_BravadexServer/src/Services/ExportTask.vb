@@ -234,9 +234,11 @@ Namespace Services
             If value Is Nothing Then
                 ExportNullValue(mc, cell)
             Else
+                ' The column's adapter, if any, converts the stored value into the cell value.
+                Dim adapter = MappingAdapter.GetAdapter(mc.Column.AdapterID)
                 ' Cell values are written as Double, so precision beyond about 15 significant
                 ' digits is lost.
-                cell.PutValue(Convert.ToDouble(value.Value))
+                cell.PutValue(Convert.ToDouble(If(adapter Is Nothing, value.Value, adapter.ExportValue(value.Value))))
             End If
         End Sub
 

@@ -313,7 +313,9 @@ Partial Friend NotInheritable Class ImportTask
                 OnError(mc, col, cell, My.Resources.IMPORT_INVALID_DECIMAL, str)
                 Exit Sub
             End If
-            value = d
+            ' The column's adapter, if any, converts the cell value into the stored one.
+            Dim adapter = MappingAdapter.GetAdapter(mc.Column.AdapterID)
+            value = If(adapter Is Nothing, d, adapter.ImportValue(d))
         End If
         If Not SetValue(dao, mc, col, value) Then
             CompareValues(mc, col, cell, value, GetDecimal(dao, col))

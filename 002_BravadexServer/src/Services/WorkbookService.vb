@@ -73,7 +73,7 @@ Namespace Services
                         Throw New ServiceException(ServiceFaultCode.PluginFileNotFound, "Template not found.")
                     End If
 
-                    Dim fileDir = IO.Path.Combine(BravadexServer.GetWorkDirectory(WorkDirectory.Temp), "Templates")
+                    Dim fileDir = IO.Path.Combine(BravadexServer.GetWorkDirectory(IWorkbookService.Error.InvalidWorkDirectory), "Templates")
 
                     ' The copy is named by a fresh GUID with no extension, so concurrent requests
                     ' never overwrite each other; the template's own name goes back separately in

@@ -268,9 +268,9 @@ Namespace Services
 #Region " Message Functions "
 
         Protected Sub OnError(mc As Mapping.Cell, col As ExtensionColumn, cell As Cell, msg As String, ParamArray args() As Object)
-            ' Any mode other than Error or Warn adds no message and lets the import carry on.
+            ' Any mode other than Fail or Warn adds no message and lets the import carry on.
             Select Case mc.Column.ErrorMode
-                Case Mapping.ErrorMode.Error
+                Case Mapping.ErrorMode.Fail
                     Me.WorksheetError(mc, col, cell, msg, args)
                 Case Mapping.ErrorMode.Warn
                     Me.WorksheetWarning(mc, col, cell, msg, args)
