@@ -41,7 +41,11 @@ Public Class WorkbookTests
                                        wb.Worksheet("Project").Cell("B11").Value = "North"
                                    End Sub)
         Import(3, book1, folder:="docs")
-        Dim status = Import(3, Book("c.xlsx", Sub(wb) wb.Worksheet("Costs").Range("A3:B4").Clear()), folder:="1")
+        ' Another schema: the mapping is found by the version instead.
+        Dim status = Import(3, Book("c.xlsx", Sub(wb)
+                                                  wb.Worksheet("Costs").Range("A3:B4").Clear()
+                                                  wb.Worksheet("Project").Cell("D2").Value = "S-other"
+                                              End Sub), folder:="1")
 
         Assert.False(status.Failed, Texts(status))
         Assert.Equal(New Object() {"Drilling"}, Rows(3, "COSTS").Select(Function(r) r("ITEM")))
@@ -115,6 +119,8 @@ Public Class WorkbookTests
     Public Sub ExportWorkbook_FillsTheTemplateFromTheRecords()
         StartHost()
         ImportSamples()
+        Dim template = Book("t.xlsx", Sub(wb) wb.Worksheet("Costs").Cell("B3").FormulaA1 = "1+1", "MMRA-template.xlsx")
+        Wait(Manage.ImportTemplates(New PackageDTO With {.FilePath = Zip("t.zip", Entry("t.xlsx", File.ReadAllBytes(template)))}).Data)
         Import(2, Sample("Well-A.xlsx"))
         Dim status = Wait(Workbooks.ExportWorkbook(New ExportRequest With {.EntityID = 2, .FileType = WorkbookType.MMRA}).Data)
 
@@ -122,12 +128,12 @@ Public Class WorkbookTests
         Assert.Equal("MMRA - Well A.xlsx", status.Tags("name"))
         Using wb As New XLWorkbook(File.OpenRead(status.Tags("path")))
             Dim p = wb.Worksheet("Project")
-            Assert.Equal(New Object() {"Well A", True, 1250.5, "Planned", "Acme Drilling", "Erin Editor", ""},
-                         {"B2", "B3", "B5", "B8", "B9", "B10", "B11"}.Select(Function(c) CObj(p.Cell(c).Value.ToString())).Select(Function(v, i) If(i = 1, CObj(CBool(v)), If(i = 2, CObj(CDbl(v)), v))))
-            Assert.Equal(#5/4/2026#, p.Cell("B4").GetDateTime())
-            Assert.Equal({"Drilling", "Casing", "Pump", ""}, {"A2", "A3", "A4", "A5"}.Select(Function(c) wb.Worksheet("Costs").Cell(c).GetString()))
-            Assert.True(wb.Worksheet("Costs").Cell("B4").IsEmpty())
-            Assert.True(wb.Worksheet("Costs").Cell("B8").HasFormula)
+            Assert.Equal({"Well A", "TRUE", "05/04/2026 00:00:00", "1250.5", "3", "12000000000", "Planned", "Acme Drilling", "Erin Editor", ""},
+                         Enumerable.Range(2, 10).Select(Function(r) p.Cell(r, 2).Value.ToString(Globalization.CultureInfo.InvariantCulture)))
+            Dim costs = wb.Worksheet("Costs")
+            Assert.Equal({"Drilling", "Casing", "Pump", ""}, {"A2", "A3", "A4", "A5"}.Select(Function(c) costs.Cell(c).GetString()))
+            Assert.True(costs.Cell("B3").HasFormula)
+            Assert.True(costs.Cell("B4").IsEmpty())
             Assert.Equal("Q2", wb.Worksheet("Quarters").Cell("C1").GetString())
             Assert.True(wb.Worksheets.Contains("Evaluation Warning"))
         End Using
