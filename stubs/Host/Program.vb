@@ -1,5 +1,6 @@
 ' The host stand-in: a short console program that does the host platform's part and no more. It
-' loads the records, installs the plug-in, offers its services, then runs one command a line.
+' loads the records, installs the plug-in, offers its services, registers its web feature sets,
+' then runs one command a line.
 Imports System.Globalization
 Imports System.IO
 Imports System.Reflection
@@ -13,6 +14,12 @@ Imports Jade.Services.Tasks
 Imports ProspectDirector.Core.Extensions
 Imports ProspectDirector.Core.Plugins
 Imports ProspectDirector.Core.Security
+Imports ProspectDirector.Web.Plugins
+Imports ProspectDirector.Web.Plugins.Actions
+Imports ProspectDirector.Web.Plugins.Editors
+Imports ProspectDirector.Web.Plugins.Editors.Modifiers
+Imports ProspectDirector.Web.UI.FeatureSets
+Imports ProspectDirector.Web.UI.FeatureSets.Modules
 
 Public Module Program
 
@@ -35,7 +42,7 @@ Public Module Program
 
     ''' <summary>
     ''' Loads the records, installs every plug-in of the server part whose platform range holds the
-    ''' records' platform version, and offers the services.
+    ''' records' platform version, offers the services, and registers the web part's feature sets.
     ''' </summary>
     Public Sub Start(recordsPath As String)
         Dim root = RecordsFile.Load(recordsPath)
@@ -51,6 +58,10 @@ Public Module Program
             End If
         Next
         ServiceHost.Register(server)
+        Dim web = GetType(Bravadex.Web.FeatureSetsRegistrar).Assembly
+        For Each t In web.GetTypes().Where(Function(x) Not x.IsAbstract AndAlso GetType(FeatureSetRegistrar).IsAssignableFrom(x))
+            CType(Activator.CreateInstance(t), FeatureSetRegistrar).Register()
+        Next
     End Sub
 
     ''' <summary>
@@ -117,6 +128,20 @@ Public Module Program
                     If id = 0 Then Throw New ArgumentException("User not found: " & arg(1))
                     User.Current = User.Load(id)
                     Console.WriteLine("User: {0}", User.Current.DisplayName)
+                Case "FeatureSets"
+                    For Each fs In Configuration.Current.FeatureSets.Values
+                        Console.WriteLine("{0}: categories {1}", fs.ActionType.Name, String.Join(", ", fs.Modules.OfType(Of CategoryOrder)().SelectMany(Function(x) x.Names)))
+                        For Each g In fs.Groups
+                            Console.WriteLine("  group {0} ({1}): {2}", g.Id, g.Name, String.Join(", ", g.Features.Select(Function(x) x.Name)))
+                        Next
+                    Next
+                Case "EditAction"
+                    EditAction(FindFeatureSet(arg(1)), words.Skip(2))
+                Case "RunAction"
+                    Dim action = CType(Activator.CreateInstance(FindFeatureSet(arg(1)).ActionType), ActionBase)
+                    Dim res = action.Execute(New ActionContext(CInt(arg(2)), If(arg(3) Is Nothing, Nothing, Path.GetFullPath(arg(3)))))
+                    If res.Task IsNot Nothing Then PrintTask(res.Task) Else PrintFile(res.FileName, res.FilePath)
+                    If res.Refresh.HasValue Then Console.WriteLine("Refresh: {0}", res.Refresh)
                 Case Else
                     Console.WriteLine("Unknown command: {0}", words(0))
             End Select
@@ -143,7 +168,10 @@ Public Module Program
     ''' Waits for the task to end, then prints its end state, messages and tags.
     ''' </summary>
     Private Sub PrintTask(task As TaskDTO)
-        Dim status = ServiceTask.GetStatus(task.Id, True)
+        PrintTask(ServiceTask.GetStatus(task.Id, True))
+    End Sub
+
+    Private Sub PrintTask(status As TaskStatusDTO)
         Console.WriteLine("Task {0}", If(status.Failed, "failed", "completed"))
         For Each msg In status.Messages
             Console.WriteLine("  {0}: {1}", msg.Level, msg.Text)
@@ -153,6 +181,45 @@ Public Module Program
         Next
         For Each tag In status.Tags
             Console.WriteLine("  tag {0} = {1}", tag.Key, tag.Value)
+        Next
+    End Sub
+
+    Private Function FindFeatureSet(action As String) As FeatureSet
+        Dim found = Configuration.Current.FeatureSets.Values.FirstOrDefault(Function(x) String.Equals(x.ActionType.Name, action, StringComparison.OrdinalIgnoreCase))
+        If found Is Nothing Then Throw New ArgumentException("Unknown action: " & action)
+        Return found
+    End Function
+
+    ''' <summary>
+    ''' Opens the action's editors as a page does, sets the given properties (NAME=VALUE), saves,
+    ''' and prints the editors' lists, properties and errors, and the saved parameters.
+    ''' </summary>
+    Private Sub EditAction(featureSet As FeatureSet, settings As IEnumerable(Of String))
+        For Each t In featureSet.Groups.SelectMany(Function(g) g.Features)
+            Dim editor = CType(Activator.CreateInstance(t, New TargetContext()), ActionFeature)
+            Console.WriteLine(t.Name)
+            For Each item In editor.GetInitializationData()
+                Dim list = TryCast(item.Value, EditorList)
+                Console.WriteLine("  data {0}: {1}", item.Key, If(list Is Nothing, item.Value, String.Join(", ", list.Select(Function(x) x.Text & "=" & x.Value))))
+            Next
+            editor.Load()
+            For Each setting In settings
+                Dim pair = setting.Split({"="c}, 2)
+                Dim prop = t.GetProperty(pair(0))
+                If prop Is Nothing OrElse pair.Length < 2 Then Throw New ArgumentException("Unknown property: " & setting)
+                prop.SetValue(editor, Convert.ChangeType(pair(1), prop.PropertyType, CultureInfo.InvariantCulture))
+            Next
+            editor.Save()
+            For Each prop In t.GetProperties(BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).OrderBy(Function(x) If(x.GetCustomAttribute(Of OrderAttribute)()?.Value, Integer.MaxValue))
+                Dim category = prop.GetCustomAttribute(Of CategoryAttribute)()
+                Console.WriteLine("  {0}{1} = {2}", If(category Is Nothing, "", "[" & category.Name & "] "), prop.Name, prop.GetValue(editor))
+            Next
+            For Each p In ActionParameter.List(editor.ActionType)
+                Console.WriteLine("  parameter {0} = {1}{2}", p.Index, p.Value, If(p.Label Is Nothing, "", " (" & p.Label & ")"))
+            Next
+            For Each e In editor.Errors
+                Console.WriteLine("  error: {0}", e)
+            Next
         Next
     End Sub
 

@@ -1,5 +1,5 @@
 ' Part of the host stand-in: reads the host's records (users, groups, entities, extensions and
-' their rows, selection lists, folders, document types, rule sets) from an XML file into memory.
+' their rows, selection lists, folders, document types, rule sets, views) from an XML file into memory.
 Imports System.Globalization
 Imports Jade.Data
 Imports ProspectDirector.Core
@@ -83,6 +83,10 @@ Public Module RecordsFile
             Dim r As New RuleSet With {.Id = Int(e.@id), .ScriptName = e.@name}
             r.Statements.AddRange(e.Elements())
             r.Persist()
+        Next
+        For Each e In root.Descendants("view")
+            Dim v As New ProspectDirector.Services.Views.View With {.Name = e.@name, .StateId = e.@state}
+            v.Persist()
         Next
         User.Current = User.Load(User.Find(root.@user).FirstOrDefault())
         Return root
