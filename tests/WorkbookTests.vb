@@ -164,6 +164,11 @@ Public Class WorkbookTests
         Dim template = Workbooks.GetTemplate(WorkbookType.MMRA).Data
         Assert.Equal("MMRA-template.xlsx", template.FileName)
         Assert.Equal(File.ReadAllBytes(Sample("MMRA-template.xlsx")), File.ReadAllBytes(template.FilePath))
+
+        ' Without the work folder setting each service answers its own InvalidWorkDirectory code.
+        AppContext.SetData("Bravadex.WorkDirectory", Nothing)
+        Assert.Equal(5, Assert.Throws(Of ServiceException)(Sub() Workbooks.GetTemplate(WorkbookType.MMRA)).Code)
+        Assert.Equal(4, Assert.Throws(Of ServiceException)(Sub() Manage.ExportTemplates(New Bravadex.Services.Manage.ExportRequest())).Code)
     End Sub
 
 End Class

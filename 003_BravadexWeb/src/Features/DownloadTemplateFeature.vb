@@ -1,5 +1,4 @@
 Imports ProspectDirector.Web.Plugins
-Imports Bravadex.Services
 
 Namespace Features
 
@@ -28,16 +27,9 @@ Namespace Features
             Me.SetParameterValue(1, Me.FileType)
         End Sub
 
-        ''' <summary>
-        ''' The same "fileTypes" list as ImportFeature's: WorkbookType names.
-        ''' </summary>
         Protected Overrides Sub SetInitializationData(data As Dictionary(Of String, Object))
             MyBase.SetInitializationData(data)
-            Dim listEditor As New Editors.EditorList
-            For Each name In [Enum].GetNames(GetType(WorkbookType))
-                listEditor.Add(New Editors.EditorListItem(name, name))
-            Next
-            data.Add("fileTypes", listEditor)
+            data.Add("fileTypes", ExportFeature.FileTypes())
         End Sub
 
     End Class

@@ -37,17 +37,21 @@ Namespace Features
             Me.SetParameterValue(1, Me.FileType)
         End Sub
 
+        Protected Overrides Sub SetInitializationData(data As Dictionary(Of String, Object))
+            MyBase.SetInitializationData(data)
+            data.Add("fileTypes", FileTypes())
+        End Sub
+
         ''' <summary>
         ''' The same "fileTypes" list as ImportFeature's: WorkbookType names.
         ''' </summary>
-        Protected Overrides Sub SetInitializationData(data As Dictionary(Of String, Object))
-            MyBase.SetInitializationData(data)
+        Friend Shared Function FileTypes() As Editors.EditorList
             Dim listEditor As New Editors.EditorList
             For Each name In [Enum].GetNames(GetType(WorkbookType))
                 listEditor.Add(New Editors.EditorListItem(name, name))
             Next
-            data.Add("fileTypes", listEditor)
-        End Sub
+            Return listEditor
+        End Function
 
     End Class
 
