@@ -11,7 +11,7 @@ Public Class MappingTests
 
     Private Const Xml As String =
         "<mapping format=' 1 '><workbook type='MMRA'/><worksheet name='P'>" &
-        "<extension id='A'><column id='X' on-error='ignore'><cell name='B1' export='false'/><range name='R' null=' n/a ,-'/></column>" &
+        "<extension id='A' max-rows='2' max-cols='3'><column id='X' on-error='ignore'><cell name='B1' export='false'/><range name='R' null=' n/a ,-'/></column>" &
         "<column id='Y'><cell name='B2' import='false'/></column></extension>" &
         "<extension id='B'><column id='Z'><cell name='B3'/></column></extension></worksheet></mapping>"
 
@@ -21,6 +21,7 @@ Public Class MappingTests
         m.InitImport()
         Dim a = m.Worksheets.Single().Extensions(0)
         Assert.Equal({"B1", "R"}, a.Cells.Select(Function(c) c.Name))
+        Assert.Equal((2, 3), (a.MaxRows.Value, a.MaxCols.Value))
         Assert.Equal({"n/a", "-"}, a.Cells(1).NullValues.OrderBy(Function(v) v.Length).Reverse())
         Assert.Equal(Mapping.ErrorMode.Ignore, a.Cells(0).Column.ErrorMode)
         Assert.Equal(2, m.CountExtensions())

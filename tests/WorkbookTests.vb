@@ -119,15 +119,27 @@ Public Class WorkbookTests
     Public Sub ExportWorkbook_FillsTheTemplateFromTheRecords()
         StartHost()
         ImportSamples()
-        Dim template = Book("t.xlsx", Sub(wb) wb.Worksheet("Costs").Cell("B3").FormulaA1 = "1+1", "MMRA-template.xlsx")
+        Dim template = Book("t.xlsx", Sub(wb)
+                                          wb.Worksheet("Costs").Cell("B3").FormulaA1 = "1+1"
+                                          wb.Worksheet("Project").Cell("B7").FormulaA1 = "6*2000000000"
+                                      End Sub, "MMRA-template.xlsx")
         Wait(Manage.ImportTemplates(New PackageDTO With {.FilePath = Zip("t.zip", Entry("t.xlsx", File.ReadAllBytes(template)))}).Data)
         Import(2, Sample("Well-A.xlsx"))
-        Dim status = Wait(Workbooks.ExportWorkbook(New ExportRequest With {.EntityID = 2, .FileType = WorkbookType.MMRA}).Data)
+        ' With debug logging a single-cell formula is reported by its column's error mode and kept.
+        Jade.Logging.LogManager.DebugEnabled = True
+        Dim status As Jade.Services.Tasks.TaskStatusDTO
+        Try
+            status = Wait(Workbooks.ExportWorkbook(New ExportRequest With {.EntityID = 2, .FileType = WorkbookType.MMRA}).Data)
+        Finally
+            Jade.Logging.LogManager.DebugEnabled = False
+        End Try
 
         Assert.False(status.Failed, Texts(status))
         Assert.Equal("MMRA - Well A.xlsx", status.Tags("name"))
+        Assert.Equal(".xlsx", Path.GetExtension(status.Tags("path")))
         Using wb As New XLWorkbook(File.OpenRead(status.Tags("path")))
             Dim p = wb.Worksheet("Project")
+            Assert.True(p.Cell("B7").HasFormula)
             Assert.Equal({"Well A", "TRUE", "05/04/2026 00:00:00", "1250.5", "3", "12000000000", "Planned", "Acme Drilling", "Erin Editor", ""},
                          Enumerable.Range(2, 10).Select(Function(r) p.Cell(r, 2).Value.ToString(Globalization.CultureInfo.InvariantCulture)))
             Dim costs = wb.Worksheet("Costs")

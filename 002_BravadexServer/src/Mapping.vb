@@ -103,7 +103,8 @@ Friend NotInheritable Class Mapping
                ' FormatException from Integer.Parse.
                If e.@<max-rows> IsNot Nothing Then
                    _MaxRows = Integer.Parse(e.@<max-rows>)
-               ElseIf e.@<max-cols> IsNot Nothing Then
+               End If
+               If e.@<max-cols> IsNot Nothing Then
                    _MaxCols = Integer.Parse(e.@<max-cols>)
                End If
            End Sub
@@ -311,8 +312,8 @@ Friend NotInheritable Class Mapping
                If e.@<null> IsNot Nothing Then
                    Dim values As String() = e.@<null>.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
 
-                   Dim list As New List(Of String)(values.Select(Function(x) x.Trim()))
-                   For Each value As String In e.@<null>.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+                   Dim list As New List(Of String)
+                   For Each value As String In values
                        If String.IsNullOrWhiteSpace(value) = False Then
                            list.Add(value.Trim())
                        End If

@@ -174,7 +174,7 @@ Namespace Services
                 If cell.IsFormula Then
                     If Log.IsDebugEnabled Then
                         OnError(mc, col, cell, My.Resources.EXPORT_CELL_FORMULA)
-                        Return
+                        Continue For
                     Else
                         WorksheetError(mc, col, cell, My.Resources.EXPORT_CELL_FORMULA)
                     End If
@@ -334,11 +334,10 @@ Namespace Services
         End Sub
 
         Private Sub SaveWorkbook()
-            ' Every save gets a fresh GUID file name with no extension, so concurrent exports
-            ' never overwrite each other. The extension is carried only by the download name in
-            ' the tags.
+            ' Every save gets a fresh GUID file name with the template's extension, so concurrent
+            ' exports never overwrite each other and the library saves in the template's format.
             Dim dir = Path.Combine(BravadexServer.GetWorkDirectory(-1), "Workbooks")
-            Dim filePath = Path.Combine(dir, Guid.NewGuid.ToString())
+            Dim filePath = Path.Combine(dir, Guid.NewGuid.ToString() & Path.GetExtension(Reader.Name))
             Directory.CreateDirectory(dir)
             Reader.Workbook.Save(filePath)
             ' Set only after Save returns, so a failed save never publishes a path.
