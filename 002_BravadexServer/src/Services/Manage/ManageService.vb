@@ -238,7 +238,7 @@ Namespace Services.Manage
             pluginID = BravadexServer.GetPlugin(False).PluginID.Value
 
             Dim workDir As String
-            workDir = BravadexServer.GetWorkDirectory(4)
+            workDir = BravadexServer.GetWorkDirectory(IManageService.Error.InvalidWorkDirectory)
             IO.Directory.CreateDirectory(workDir)
 
             Dim res As ExportResponse
@@ -256,11 +256,11 @@ Namespace Services.Manage
                     ' several selected.
                     If files.Count = 0 Then
                         If fileIDs.Count = 0 Then
-                            Throw New ServiceException(5, "No {0} files found.", New Object() {fileType})
+                            Throw New ServiceException(IManageService.Error.FilesNotFound, "No {0} files found.", New Object() {fileType})
                         ElseIf fileIDs.Count = 1 Then
-                            Throw New ServiceException(5, "Selected {0} file not found.", New Object() {fileType})
+                            Throw New ServiceException(IManageService.Error.FilesNotFound, "Selected {0} file not found.", New Object() {fileType})
                         Else
-                            Throw New ServiceException(5, "Selected {0} files not found.", New Object() {fileType})
+                            Throw New ServiceException(IManageService.Error.FilesNotFound, "Selected {0} files not found.", New Object() {fileType})
                         End If
                     End If
                     ' A single ID returns the file itself. Any other count, including zero IDs
@@ -320,14 +320,14 @@ Namespace Services.Manage
             Catch ex As ServiceException
                 Throw
             Catch ex As Exception
-                Throw New ServiceException(3, ex.Message)
+                Throw New ServiceException(IManageService.Error.InvalidOverrides, ex.Message)
             End Try
         End Sub
 
         Private Shared Sub ValidationHandler(obj As Object, e As Xml.Schema.ValidationEventArgs)
             ' Throws on the first event of any severity, so a schema warning also rejects the
             ' content.
-            Throw New ServiceException(3, e.Exception.Message).AddTag("Line", e.Exception.LineNumber)
+            Throw New ServiceException(IManageService.Error.InvalidOverrides, e.Exception.Message).AddTag("Line", e.Exception.LineNumber)
         End Sub
 
 #End Region
