@@ -17,9 +17,7 @@ Namespace Services.Manage
         <ServiceOperation()>
         Friend Function ExportMappings(req As ExportRequest) As ServiceResponse(Of ExportResponse) Implements IManageService.ExportMappings
 
-            Dim res As ExportResponse
-            res = ExportFiles(req.FileIDs, "translation", "Translations")
-            Return New ServiceResponse(Of ExportResponse)(res)
+            Return New ServiceResponse(Of ExportResponse)(ExportFiles(req.FileIDs, "translation", "Translations"))
 
         End Function
 
@@ -30,9 +28,7 @@ Namespace Services.Manage
         <ServiceOperation()>
         Friend Function ExportTemplates(req As ExportRequest) As ServiceResponse(Of ExportResponse) Implements IManageService.ExportTemplates
 
-            Dim res As ExportResponse
-            res = ExportFiles(req.FileIDs, "template", "Templates")
-            Return New ServiceResponse(Of ExportResponse)(res)
+            Return New ServiceResponse(Of ExportResponse)(ExportFiles(req.FileIDs, "template", "Templates"))
 
         End Function
 
@@ -43,13 +39,10 @@ Namespace Services.Manage
         <ServiceOperation()>
         Friend Function ImportMappings(req As PackageDTO) As ServiceResponse(Of Tasks.TaskDTO) Implements IManageService.ImportMappings
 
-            Dim pluginID As Guid?
-            pluginID = BravadexServer.GetPlugin(False).PluginID
-            Dim res As Tasks.TaskDTO
+            Dim pluginID As Guid? = BravadexServer.GetPlugin(False).PluginID
             ' Returns the task descriptor and does not wait for the import to finish. Value throws
             ' if the plugin has no ID.
-            res = MappingTask.RunImport(pluginID.Value, req)
-            Return New ServiceResponse(Of Tasks.TaskDTO)(res)
+            Return New ServiceResponse(Of Tasks.TaskDTO)(MappingTask.RunImport(pluginID.Value, req))
 
         End Function
 
@@ -60,11 +53,8 @@ Namespace Services.Manage
         <ServiceOperation()>
         Friend Function ImportTemplates(req As PackageDTO) As ServiceResponse(Of Tasks.TaskDTO) Implements IManageService.ImportTemplates
 
-            Dim pluginID As Guid?
-            pluginID = BravadexServer.GetPlugin(False).PluginID
-            Dim res As Tasks.TaskDTO
-            res = TemplateTask.RunImport(pluginID.Value, req)
-            Return New ServiceResponse(Of Tasks.TaskDTO)(res)
+            Dim pluginID As Guid? = BravadexServer.GetPlugin(False).PluginID
+            Return New ServiceResponse(Of Tasks.TaskDTO)(TemplateTask.RunImport(pluginID.Value, req))
 
         End Function
 
@@ -75,22 +65,18 @@ Namespace Services.Manage
         <ServiceOperation()>
         Friend Function ListMappings() As ServiceResponse(Of MappingCollection) Implements IManageService.ListMappings
 
-            Dim pluginID As Guid
-            pluginID = BravadexServer.GetPlugin(False).PluginID.Value
+            Dim pluginID As Guid = BravadexServer.GetPlugin(False).PluginID.Value
 
-            Dim list As List(Of MappingDTO)
-            list = New List(Of MappingDTO)
+            Dim list As New List(Of MappingDTO)
 
             Using cn As New CoreSession
                 Using tx As New CoreTransaction
                     For Each file As PluginFile In PluginFile.List(pluginID, "translation")
-                        Dim xml As XDocument
-                        xml = file.GetMetadataXML()
+                        Dim xml As XDocument = file.GetMetadataXML()
                         ' Each version element adds its own row, so a file with three of them is
                         ' listed three times under the same ID.
-                        For Each el As XElement In xml.Root.Elements(XName.Get("version", ""))
-                            Dim mapping As MappingDTO
-                            mapping = New MappingDTO
+                        For Each el As XElement In xml.Root.Elements("version")
+                            Dim mapping As New MappingDTO
                             mapping.ID = file.Id
                             mapping.Name = file.FileName
                             mapping.Type = file.SubType
@@ -105,14 +91,8 @@ Namespace Services.Manage
                 End Using
             End Using
 
-            Dim res As MappingCollection
             ' Version is compared as a string, so "10" sorts before "9".
-            res = New MappingCollection(list.OrderBy(Function(mapping As MappingDTO)
-                                                         Return mapping.Type
-                                                     End Function).ThenBy(Function(mapping As MappingDTO)
-                                                                              Return mapping.Version
-                                                                          End Function))
-
+            Dim res As New MappingCollection(list.OrderBy(Function(mapping) mapping.Type).ThenBy(Function(mapping) mapping.Version))
             Return New ServiceResponse(Of MappingCollection)(res)
 
         End Function
@@ -124,23 +104,18 @@ Namespace Services.Manage
         <ServiceOperation()>
         Friend Function ListTemplates() As ServiceResponse(Of TemplateCollection) Implements IManageService.ListTemplates
 
-            Dim pluginID As Guid
-            pluginID = BravadexServer.GetPlugin(False).PluginID.Value
+            Dim pluginID As Guid = BravadexServer.GetPlugin(False).PluginID.Value
 
-            Dim list As List(Of TemplateDTO)
-            list = New List(Of TemplateDTO)
+            Dim list As New List(Of TemplateDTO)
 
             Using cn As New CoreSession
                 Using tx As New CoreTransaction
                     For Each file As PluginFile In PluginFile.List(pluginID, "template")
-                        Dim xml As XDocument
-                        xml = file.GetMetadataXML()
-                        Dim el As XElement
+                        Dim xml As XDocument = file.GetMetadataXML()
                         ' Only the first version element is used. First() throws if the metadata
                         ' has none.
-                        el = xml.Root.Elements(XName.Get("version", "")).First()
-                        Dim template As TemplateDTO
-                        template = New TemplateDTO
+                        Dim el As XElement = xml.Root.Elements("version").First()
+                        Dim template As New TemplateDTO
                         template.ID = file.Id
                         template.Name = file.FileName
                         template.Type = file.SubType
@@ -152,11 +127,7 @@ Namespace Services.Manage
                 End Using
             End Using
 
-            Dim res As TemplateCollection
-            res = New TemplateCollection(list.OrderBy(Function(template As TemplateDTO)
-                                                          Return template.Type
-                                                      End Function))
-
+            Dim res As New TemplateCollection(list.OrderBy(Function(template) template.Type))
             Return New ServiceResponse(Of TemplateCollection)(res)
 
         End Function
@@ -176,15 +147,12 @@ Namespace Services.Manage
         <ServiceOperation()>
         Friend Function LoadOverrides() As ServiceResponse(Of OverridesDTO) Implements IManageService.LoadOverrides
 
-            Dim pluginID As Guid
-            pluginID = BravadexServer.GetPlugin(False).PluginID.Value
+            Dim pluginID As Guid = BravadexServer.GetPlugin(False).PluginID.Value
 
             Using cn As New CoreSession
                 Using tx As New CoreTransaction
-                    Dim file As PluginFile
-                    file = PluginFile.Load(pluginID, "overrides")
-                    Dim res As OverridesDTO
-                    res = New OverridesDTO
+                    Dim file As PluginFile = PluginFile.Load(pluginID, "overrides")
+                    Dim res As New OverridesDTO
                     ' Content is Nothing when no overrides file has been saved yet.
                     res.Content = If(file Is Nothing, Nothing, file.GetStringContent())
                     Return New ServiceResponse(Of OverridesDTO)(res)
@@ -200,16 +168,14 @@ Namespace Services.Manage
         <ServiceOperation()>
         Friend Function SaveOverrides(req As OverridesDTO) As ServiceResponse Implements IManageService.SaveOverrides
 
-            Dim pluginID As Guid
-            pluginID = BravadexServer.GetPlugin(False).PluginID.Value
+            Dim pluginID As Guid = BravadexServer.GetPlugin(False).PluginID.Value
 
             ' Validation runs before the session opens, so rejected content never reaches storage.
             ValidateOverrides(req.Content)
 
             Using cn As New CoreSession
                 Using tx As New CoreTransaction
-                    Dim file As PluginFile
-                    file = PluginFile.Load(pluginID, "overrides")
+                    Dim file As PluginFile = PluginFile.Load(pluginID, "overrides")
                     If file Is Nothing Then
                         ' Only created when missing, so the plugin keeps a single overrides file
                         ' that later saves replace.
@@ -234,15 +200,12 @@ Namespace Services.Manage
 
         Friend Shared Function ExportFiles(fileIDs As ISet(Of Guid), fileType As String, zipPrefix As String) As ExportResponse
 
-            Dim pluginID As Guid
-            pluginID = BravadexServer.GetPlugin(False).PluginID.Value
+            Dim pluginID As Guid = BravadexServer.GetPlugin(False).PluginID.Value
 
-            Dim workDir As String
-            workDir = BravadexServer.GetWorkDirectory(IManageService.Error.InvalidWorkDirectory)
+            Dim workDir As String = BravadexServer.GetWorkDirectory(IManageService.Error.InvalidWorkDirectory)
             IO.Directory.CreateDirectory(workDir)
 
-            Dim res As ExportResponse
-            res = New ExportResponse
+            Dim res As New ExportResponse
             ' The file on disk gets a random GUID name so concurrent exports never collide.
             ' FileName, set below, is the name the client sees.
             res.FilePath = IO.Path.Combine(workDir, Guid.NewGuid().ToString("D"))
@@ -250,8 +213,7 @@ Namespace Services.Manage
             Using cn As New CoreSession
                 Using tx As New CoreTransaction
 
-                    Dim files As List(Of PluginFile)
-                    files = PluginFile.LoadFiles(pluginID, fileType, fileIDs)
+                    Dim files As List(Of PluginFile) = PluginFile.LoadFiles(pluginID, fileType, fileIDs)
                     ' The error text follows the request: nothing selected, one selected, or
                     ' several selected.
                     If files.Count = 0 Then
@@ -266,10 +228,8 @@ Namespace Services.Manage
                     ' A single ID returns the file itself. Any other count, including zero IDs
                     ' when files were found, returns a zip.
                     If fileIDs.Count = 1 Then
-                        Dim file As PluginFile
-                        file = files(0)
-                        Dim fileExt As String
-                        fileExt = IO.Path.GetExtension(file.FileName)
+                        Dim file As PluginFile = files(0)
+                        Dim fileExt As String = IO.Path.GetExtension(file.FileName)
                         res.FileName = file.FileName
                         ' The GUID name has no extension, so this appends the stored file's
                         ' extension.
@@ -289,8 +249,7 @@ Namespace Services.Manage
                                     ' CreateEntry, because Create mode allows only one open entry
                                     ' at a time.
                                     Using s As IO.Stream = z.CreateEntry(file.FileName).Open()
-                                        Dim data As Byte()
-                                        data = file.GetContent()
+                                        Dim data As Byte() = file.GetContent()
                                         s.Write(data, 0, data.Length)
                                     End Using
                                 Next
@@ -311,11 +270,9 @@ Namespace Services.Manage
                 Exit Sub
             End If
             Try
-                Dim xml As XDocument
                 ' SetLineInfo keeps line positions so validation errors can report a line number.
-                xml = XDocument.Parse(content, LoadOptions.SetLineInfo)
-                Dim [overrides] As MappingOverrides
-                [overrides] = New MappingOverrides(xml)
+                Dim xml As XDocument = XDocument.Parse(content, LoadOptions.SetLineInfo)
+                Dim [overrides] As New MappingOverrides(xml)
                 [overrides].Validate(AddressOf ValidationHandler)
             Catch ex As ServiceException
                 Throw
