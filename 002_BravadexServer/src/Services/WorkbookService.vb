@@ -15,26 +15,22 @@ Namespace Services
 
         <ServiceOperation()>
         Friend Function ImportWorkbook(req As ImportRequest) As ServiceResponse(Of TaskDTO) Implements IWorkbookService.ImportWorkbook
-            Dim result As ServiceResponse(Of TaskDTO)
             Dim pluginID As Guid? = BravadexServer.GetPlugin(True).PluginID
 
             ' Value throws if the plugin has no ID, so no task starts in that case.
             Dim task = ImportTask.RunImport(pluginID.Value, req)
             ' The response returns the started task's details; the import keeps running in the
             ' background.
-            result = New ServiceResponse(Of TaskDTO)(task)
-            Return result
+            Return New ServiceResponse(Of TaskDTO)(task)
         End Function
 
         <ServiceOperation()>
         Friend Function ExportWorkbook(req As ExportRequest) As ServiceResponse(Of TaskDTO) Implements IWorkbookService.ExportWorkbook
-            Dim result As ServiceResponse(Of TaskDTO)
             Dim pluginID As Guid? = BravadexServer.GetPlugin(True).PluginID
 
             Dim task = ExportTask.RunExport(pluginID.Value, req)
 
-            result = New ServiceResponse(Of TaskDTO)(task)
-            Return result
+            Return New ServiceResponse(Of TaskDTO)(task)
         End Function
 
         <ServiceOperation()>
@@ -52,8 +48,7 @@ Namespace Services
                         Throw New ServiceException(ServiceFaultCode.EntityDataNotFound, "Workbook not found.")
                     End If
 
-                    Dim result As New ServiceResponse(Of WorkbookDTO)(New WorkbookDTO() With {.FileName = wb.FileName, .FilePath = wb.RepositoryPath})
-                    Return result
+                    Return New ServiceResponse(Of WorkbookDTO)(New WorkbookDTO() With {.FileName = wb.FileName, .FilePath = wb.RepositoryPath})
                 End Using
 
             End Using
@@ -78,15 +73,14 @@ Namespace Services
                     ' The copy is named by a fresh GUID with no extension, so concurrent requests
                     ' never overwrite each other; the template's own name goes back separately in
                     ' FileName.
-                    Dim filePath = IO.Path.Combine(fileDir, System.Guid.NewGuid().ToString())
+                    Dim filePath = IO.Path.Combine(fileDir, Guid.NewGuid().ToString())
                     ' WriteAllBytes fails when the folder is missing; CreateDirectory does nothing
                     ' if it already exists.
                     IO.Directory.CreateDirectory(fileDir)
 
                     IO.File.WriteAllBytes(filePath, template.GetContent())
 
-                    Dim result As New ServiceResponse(Of TemplateDTO)(New TemplateDTO() With {.FileName = template.FileName, .FilePath = filePath})
-                    Return result
+                    Return New ServiceResponse(Of TemplateDTO)(New TemplateDTO() With {.FileName = template.FileName, .FilePath = filePath})
                 End Using
 
             End Using
