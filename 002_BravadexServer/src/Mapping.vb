@@ -149,8 +149,8 @@ Friend NotInheritable Class Mapping
                End Get
            End Property
 
-           Private _Depth As System.Nullable(Of Integer)
-           Friend ReadOnly Property Depth() As System.Nullable(Of Integer)
+           Private _Depth As Integer?
+           Friend ReadOnly Property Depth() As Integer?
                Get
                    Return _Depth
                End Get
@@ -193,17 +193,17 @@ Friend NotInheritable Class Mapping
                End Get
            End Property
 
-           Friend Sub New(e As XElement, [extension] As Extension)
+           Friend Sub New(e As XElement, extension As Extension)
                MyBase.New(e)
-               _Extension = [extension]
+               _Extension = extension
 
                _ID = e.@id
                _AdapterID = e.@adapter
                _EntityType = e.@<ent-type>
 
-               Dim [err] As String = e.@<on-error>
-               If Not String.IsNullOrWhiteSpace([err]) Then
-                   _ErrorMode = [err].ToEnum(Of Mapping.ErrorMode)(True)
+               Dim err As String = e.@<on-error>
+               If Not String.IsNullOrWhiteSpace(err) Then
+                   _ErrorMode = err.ToEnum(Of Mapping.ErrorMode)(True)
                End If
            End Sub
 
@@ -283,7 +283,7 @@ Friend NotInheritable Class Mapping
                End Get
            End Property
 
-           Friend ReadOnly Property [Extension]() As Extension
+           Friend ReadOnly Property Extension() As Extension
                Get
                    Return Me.Column.Extension
                End Get

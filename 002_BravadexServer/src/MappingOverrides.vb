@@ -55,9 +55,9 @@ Friend NotInheritable Class MappingOverrides
                    _Depth = Integer.Parse(e.@depth)
                End If
 
-               Dim [err] As String = e.@<on-error>
-               If Not String.IsNullOrWhiteSpace([err]) Then
-                   _ErrorMode = [err].ToEnum(Of Mapping.ErrorMode)(True)
+               Dim err As String = e.@<on-error>
+               If Not String.IsNullOrWhiteSpace(err) Then
+                   _ErrorMode = err.ToEnum(Of Mapping.ErrorMode)(True)
                End If
            End Sub
 	End Class

@@ -58,8 +58,8 @@ Namespace Services
                 End Using
             Catch ex As WorkbookException
                 Failed = True
-            Catch flaw As MappingException
-                AddError(flaw.Message)
+            Catch ex As MappingException
+                AddError(ex.Message)
                 Failed = True
             End Try
         End Sub

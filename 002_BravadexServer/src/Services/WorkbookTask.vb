@@ -1,4 +1,3 @@
-Imports Bravadex.Server.Workbook
 Imports Aspose.Cells
 Imports Jade.Data
 Imports Jade.Server.Services.Tasks
